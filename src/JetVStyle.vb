@@ -443,6 +443,81 @@ Public Class JetVStyle
     Private timerDrawGunIcon As Date
 #End Region
 
+    Public Sub New()
+        Interval = 50
+
+        hkShoot = [Enum].Parse(GetType(Keys), settingsGetString("hkShoot", "KEYS", "Space"), True)
+        hkGunMode = [Enum].Parse(GetType(Keys), settingsGetString("hkGunMode", "KEYS", "Tab"), True)
+        hkToggleGearInOut = [Enum].Parse(GetType(Keys), settingsGetString("hkToggleGearInOut", "KEYS", "G"), True)
+        hkRollLeft = [Enum].Parse(GetType(Keys), settingsGetString("hkRollLeft", "KEYS", "NumPad4"), True)
+        hkRollRight = [Enum].Parse(GetType(Keys), settingsGetString("hkRollRight", "KEYS", "NumPad6"), True)
+        hkTurnLeft = [Enum].Parse(GetType(Keys), settingsGetString("hkTurnLeft", "KEYS", "Q"), True)
+        hkTurnRight = [Enum].Parse(GetType(Keys), settingsGetString("hkTurnRight", "KEYS", "E"), True)
+        hkGoUp = [Enum].Parse(GetType(Keys), settingsGetString("hkGoUp", "KEYS", "NumPad8"), True)
+        hkGoDown = [Enum].Parse(GetType(Keys), settingsGetString("hkGoDown", "KEYS", "NumPad2"), True)
+
+        jetModel = New Model(settingsGetString("jetModel", "JET", "buzzard"))
+        coronaFXAmountRed = controlColorValue(settingsGetString("coronaFXAmountRed", "GRAPHICS", "255"))
+        coronaFXAmountGreen = controlColorValue(settingsGetString("coronaFXAmountGreen", "GRAPHICS", "150"))
+        coronaFXAmountBlue = controlColorValue(settingsGetString("coronaFXAmountBlue", "GRAPHICS", "50"))
+        coronaFXDiameter = settingsGetString("coronaFXDiameter", "GRAPHICS", "3")
+        bUseTextures = settingsGetString("bUseTextures", "GRAPHICS", "True")
+        bUseCustomRes = settingsGetString("bUseCustomRes", "GRAPHICS", "False")
+        custom_width = settingsGetString("custom_width", "GRAPHICS", "1680")
+        custom_height = settingsGetString("custom_height", "GRAPHICS", "1050")
+        cleanStreetsTime = settingsGetString("cleanStreetsTime", "JET", "10000")
+        cleanStreetsMaxDist = settingsGetString("cleanStreetsMaxDist", "JET", "300")
+        Settings.Save()
+
+        ' The HUD is laid out for 1680 x 1050 and scaled to the screen.
+        Dim res As Size = If(bUseCustomRes, New Size(custom_width, custom_height), Game.Resolution)
+        width_Coef = res.Width / 1680
+        height_Coef = res.Height / 1050
+        screenCenterX = res.Width / 2
+        screenCenterY = res.Height / 2
+        squareWidth = 25 * height_Coef
+        widthCoef = 0.6
+
+        myControl = New XControls
+        groundDist = New Native.Pointer(GetType(Single))
+        possibleTargets = New List(Of Ped)
+        protectedVehiclesList = New List(Of Vehicle)
+        animSetShoot = New AnimationSet("veh@std")
+        launchStep = 1
+        hideJetFireMaxValue = -5
+
+        AddHandler MyBase.Tick, AddressOf general_tick
+        AddHandler MyBase.KeyDown, AddressOf keyDown
+        AddHandler MyBase.KeyUp, AddressOf keyUp
+        AddHandler MyBase.PerFrameDrawing, AddressOf GraphicsEventHandler
+        AddHandler MyBase.ConsoleCommand, AddressOf console_CMD
+
+        ' Sounds and textures sit in the folder JetVStyle beside the script's DLL.
+        Dim dir As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(JetVStyle).Assembly.Location), "JetVStyle")
+        Try
+            soundJet = New SomeNativeCalls.TSmoothSoundChange(IO.Path.Combine(dir, "jet.wav"))
+            soundJetIdleGround = New SomeNativeCalls.TSmoothSoundChange(IO.Path.Combine(dir, "jet_idle_ground.wav"))
+            soundJetTurn = New SomeNativeCalls.TSmoothSoundChange(IO.Path.Combine(dir, "jet_turn.wav"))
+            soundJetStartup = New SomeNativeCalls.NIBSoundPlayer(IO.Path.Combine(dir, "jet_startup.wav"))
+            soundEject = New SomeNativeCalls.NIBSoundPlayer(IO.Path.Combine(dir, "eject.wav"))
+            soundMinigun = New SomeNativeCalls.NIBSoundPlayer(IO.Path.Combine(dir, "minigun.wav"))
+            soundLaunch = New SomeNativeCalls.NIBSoundPlayer(IO.Path.Combine(dir, "launch.wav"))
+            soundLocking = New SomeNativeCalls.NIBSoundPlayer(IO.Path.Combine(dir, "locking.wav"))
+            soundLocked = New SoundPlayer(IO.Path.Combine(dir, "locked.wav"))
+            soundLocked.Load()
+
+            minigunCrosshair = New Texture(IO.File.ReadAllBytes(IO.Path.Combine(dir, "minigun_crosshair.png")))
+            minigunCrosshair2Center = New Texture(IO.File.ReadAllBytes(IO.Path.Combine(dir, "minigun_crosshair2_center.png")))
+            minigunCrosshair2Fixed = New Texture(IO.File.ReadAllBytes(IO.Path.Combine(dir, "minigun_crosshair2_fixed.png")))
+            minigunIcon = New Texture(IO.File.ReadAllBytes(IO.Path.Combine(dir, "minigun_icon.png")))
+            rocketsIcon = New Texture(IO.File.ReadAllBytes(IO.Path.Combine(dir, "rockets_icon.png")))
+
+            bModOK = True
+        Catch ex As Exception
+            msg("JetVStyle is off: " & ex.Message, 10000)
+        End Try
+    End Sub
+
 #Region "My Methods"
     Private Shared SoundID As Integer = -1
     Private Shared timeWaitPlaySound As Date = Now

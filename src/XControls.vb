@@ -1,0 +1,39 @@
+Imports GTA
+Imports GTA.Native
+
+''' <summary>
+''' The controller: buttons as the game numbers them, and the left stick.
+''' </summary>
+Public Class XControls
+    Public Const BUTTON_BUMPER_LEFT As Integer = 4
+    Public Const BUTTON_TRIGGER_LEFT As Integer = 5
+    Public Const BUTTON_BUMPER_RIGHT As Integer = 6
+    Public Const BUTTON_TRIGGER_RIGHT As Integer = 7
+    Public Const BUTTON_X As Integer = 14
+    Public Const BUTTON_Y As Integer = 15
+    Public Const BUTTON_A As Integer = 16
+    Public Const BUTTON_STICK_LEFT As Integer = 18
+
+    Public leftSitck_x As New Pointer(GetType(Integer))
+    Public leftSitck_y As New Pointer(GetType(Integer))
+    Private rightStick_x As New Pointer(GetType(Integer))
+    Private rightStick_y As New Pointer(GetType(Integer))
+
+    Public ReadOnly Property usingController As Boolean
+        Get
+            Return [Function].Call(Of Boolean)("IS_USING_CONTROLLER")
+        End Get
+    End Property
+
+    Public Function isButtonDown(ByVal button As Integer, ByVal pad As Integer) As Boolean
+        Return [Function].Call(Of Boolean)("IS_BUTTON_PRESSED", pad, button)
+    End Function
+
+    Public Function isButtonJustPressed(ByVal button As Integer, ByVal pad As Integer) As Boolean
+        Return [Function].Call(Of Boolean)("IS_BUTTON_JUST_PRESSED", pad, button)
+    End Function
+
+    Public Sub UpdateAnalogueSticksData(ByVal pad As Integer)
+        [Function].Call("GET_POSITION_OF_ANALOGUE_STICKS", pad, leftSitck_x, leftSitck_y, rightStick_x, rightStick_y)
+    End Sub
+End Class
