@@ -1602,7 +1602,8 @@ Public Class JetVStyle
     End Sub
 
     Private Sub engineMainSoundTick()
-        Dim bTempIdleOnGround = bIdleOnGround
+        ' Whether the jet was on the ground at the previous tick, so that take-off is seen.
+        Static bTempIdleOnGround As Boolean
 
         If soundJetIdleGround.actualPlayer.getPosition > 5800 Then
             soundJetIdleGround.switchPlayer()
@@ -1688,6 +1689,7 @@ Public Class JetVStyle
                 soundJet.oldPlayer.stopSound()
             End If
         End If
+        bTempIdleOnGround = bIdleOnGround
     End Sub
 
     Private Sub checkEjectTick()

@@ -36,7 +36,7 @@ Namespace GTA
     ''' <summary>A world entity: it exists until deleted; = and &lt;&gt; compare identity.</summary>
     Public MustInherit Class HandleObject
         Public ReadOnly Number As Integer
-        Friend Deleted As Boolean
+        Public Deleted As Boolean
 
         Protected Sub New(ByVal number As Integer)
             Me.Number = number
@@ -89,13 +89,13 @@ Namespace GTA
         Public Property isRequiredForMission As Boolean
         Public Property CanBeDamaged As Boolean = True
         Public Property CanBeVisiblyDamaged As Boolean = True
-        Friend Driver As Ped
-        Friend DoorAngles(5) As Single
-        Friend DoorsBroken(5) As Boolean
-        Friend Livery As Integer = -1
-        Friend Released As Boolean
-        Friend Proof As Boolean
-        Friend Forces As New List(Of String)
+        Public Driver As Ped
+        Public DoorAngles(5) As Single
+        Public DoorsBroken(5) As Boolean
+        Public Livery As Integer = -1
+        Public Released As Boolean
+        Public Proof As Boolean
+        Public Forces As New List(Of String)
 
         Friend Sub New(ByVal number As Integer, ByVal model As Model, ByVal position As Vector3, ByVal heading As Single)
             MyBase.New(number)
@@ -167,10 +167,10 @@ Namespace GTA
         Public ReadOnly Property Task As New PedTasks(Me)
         Public ReadOnly Property Animation As New PedAnimation
         Public ReadOnly Property Weapons As New WeaponCollection
-        Friend Vehicle As Vehicle
-        Friend Fleeing As Boolean
-        Friend Ragdoll As Boolean
-        Friend Proof As Boolean
+        Public Vehicle As Vehicle
+        Public Fleeing As Boolean
+        Public Ragdoll As Boolean
+        Public Proof As Boolean
 
         Friend Sub New(ByVal number As Integer, ByVal position As Vector3, ByVal health As Integer)
             MyBase.New(number)
@@ -237,7 +237,7 @@ Namespace GTA
         End Sub
 
         ''' <summary>Seats the ped as the driver of the vehicle, or takes it out when Nothing.</summary>
-        Friend Sub Seat(ByVal v As Vehicle)
+        Public Sub Seat(ByVal v As Vehicle)
             If Vehicle IsNot Nothing Then
                 ownPosition = Vehicle.Position
                 If Vehicle.Driver Is Me Then Vehicle.Driver = Nothing
@@ -261,7 +261,7 @@ Namespace GTA
     End Class
 
     Public Class PedAnimation
-        Friend Playing As String = ""
+        Public Playing As String = ""
         Public Function isPlaying(ByVal animSet As AnimationSet, ByVal name As String) As Boolean
             Return Playing = animSet.Name & "/" & name
         End Function
@@ -293,10 +293,10 @@ Namespace GTA
         Public Property Visible As Boolean = True
         Public Property Collision As Boolean = True
         Public Property FreezePosition As Boolean
-        Friend AttachedTo As Vehicle
-        Friend AttachOffset As Vector3
-        Friend RecordsCollisions As Boolean
-        Friend Collided As Boolean
+        Public AttachedTo As Vehicle
+        Public AttachOffset As Vector3
+        Public RecordsCollisions As Boolean
+        Public Collided As Boolean
 
         Friend Sub New(ByVal number As Integer, ByVal name As String, ByVal position As Vector3)
             MyBase.New(number)
@@ -340,9 +340,9 @@ Namespace GTA
     Public Class Camera
         Inherits HandleObject
         Private ownRotation As Vector3
-        Friend AttachedPed As Ped
-        Friend AttachOffset As Vector3
-        Friend OffsetRelative As Boolean
+        Public AttachedPed As Ped
+        Public AttachOffset As Vector3
+        Public OffsetRelative As Boolean
 
         Public Sub New()
             MyBase.New(HostWorld.Cameras.Count + 1)
@@ -418,7 +418,7 @@ Namespace GTA
 
     Public Class Player
         Public ReadOnly Character As Ped
-        Friend WantedLevel As Integer
+        Public WantedLevel As Integer
 
         Friend Sub New(ByVal character As Ped)
             Me.Character = character
@@ -426,7 +426,7 @@ Namespace GTA
     End Class
 
     Public Class Texture
-        Friend ReadOnly Size As Integer
+        Public ReadOnly Size As Integer
         Public Sub New(ByVal data As Byte())
             Size = data.Length
         End Sub

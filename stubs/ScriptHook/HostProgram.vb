@@ -125,7 +125,7 @@ Namespace GTA
 
         Public Shared Sub PrintState()
             Dim pl As Ped = HostWorld.LocalPlayer.Character
-            HostWorld.Print("player at " & pl.Position.ToString & " health " & pl.Health & " velocity " & pl.Velocity.ToString & If(pl.CurrentVehicle IsNot Nothing, " in vehicle " & pl.CurrentVehicle.Number, " on foot") & If(pl.Ragdoll, " ragdoll", "") & If(pl.Proof, " proof", ""))
+            HostWorld.Print("player at " & pl.Position.ToString & " health " & pl.Health & " velocity " & pl.Velocity.ToString & If(pl.CurrentVehicle IsNot Nothing, " in vehicle " & pl.CurrentVehicle.Number, " on foot") & If(pl.Weapons(Weapon.TBOGT_Parachute).Ammo > 0, " parachute", "") & If(pl.Ragdoll, " ragdoll", "") & If(pl.Proof, " proof", ""))
             For Each v As Vehicle In HostWorld.Vehicles.Where(Function(x) Not x.Deleted)
                 Dim doors As String = String.Join(" ", Enumerable.Range(0, 6).Where(Function(d) v.DoorAngles(d) <> 0 OrElse v.DoorsBroken(d)).Select(Function(d) d & ":" & If(v.DoorsBroken(d), "broken", F(CSng(v.DoorAngles(d) * 180 / Math.PI)))))
                 HostWorld.Print("vehicle " & v.Number & " " & v.Model.Name & " at " & v.Position.ToString & " heading " & F(v.Heading) & " speed " & F(v.Speed) & " health " & v.Health & " engine " & If(v.EngineRunning, "on", "off") & " doors " & If(doors = "", "-", doors) & If(v.Driver IsNot Nothing, " driver ped " & v.Driver.Number, "") & If(v.Released, " released", "") & If(v.isRequiredForMission, " mission", "") & If(v.Livery >= 0, " livery " & v.Livery, ""))

@@ -95,7 +95,7 @@ Namespace GTA
         End Sub
 
         ''' <summary>At or below ground, or within 3 m of a ped or a vehicle.</summary>
-        Friend Shared Function Touches(ByVal o As [Object]) As Boolean
+        Public Shared Function Touches(ByVal o As [Object]) As Boolean
             Dim pos As Vector3 = o.Position
             If pos.Z <= 0 Then Return True
             If AllPeds.Any(Function(p) p.Position.DistanceTo(pos) <= 3) Then Return True
