@@ -1602,8 +1602,7 @@ Public Class JetVStyle
     End Sub
 
     Private Sub engineMainSoundTick()
-        ' Whether the jet was on the ground at the previous tick, so that take-off is seen.
-        Static bTempIdleOnGround As Boolean
+        Dim bTempIdleOnGround = bIdleOnGround
 
         If soundJetIdleGround.actualPlayer.getPosition > 5800 Then
             soundJetIdleGround.switchPlayer()
@@ -1689,7 +1688,6 @@ Public Class JetVStyle
                 soundJet.oldPlayer.stopSound()
             End If
         End If
-        bTempIdleOnGround = bIdleOnGround
     End Sub
 
     Private Sub checkEjectTick()

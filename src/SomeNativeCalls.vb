@@ -103,7 +103,7 @@ Public Class SomeNativeCalls
         Private ReadOnly data() As Byte
         Private ReadOnly bytesPerSecond As Integer
         Private ReadOnly blockAlign As Short
-        Private ReadOnly output As New SoundPlayer
+        Private output As New SoundPlayer
         Private startPosition As Double
         Private timeStarted As Date
         Private bPlaying As Boolean
@@ -148,7 +148,9 @@ Public Class SomeNativeCalls
             w.Write(data, offset, data.Length - offset)
             wav.Position = 0
             Try
-                output.Stream = wav
+                ' A new player for each start, so that the one still playing is not fed another stream.
+                output.Stop()
+                output = New SoundPlayer(wav)
                 output.Play()
             Catch
             End Try

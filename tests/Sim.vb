@@ -5,6 +5,10 @@ Friend Module Sim
     ''' <summary>A new world, the ini as given (Nothing: none), the script constructed by the host, then the commands.</summary>
     Public Function Start(ByVal ini As String, ByVal ParamArray commands() As String) As IO.StringWriter
         HostWorld.Reset()
+        ' A new load of the script starts with no rockets of an earlier one in flight.
+        Dim statics As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
+        GetType(JetVStyle).GetField("rocketList", statics).GetValue(Nothing).Clear()
+        GetType(JetVStyle).GetField("bCheckForFrag", statics).SetValue(Nothing, False)
         Dim out As New IO.StringWriter
         HostWorld.Out = out
         Dim file As String = IO.Path.ChangeExtension(GetType(JetVStyle).Assembly.Location, ".ini")
