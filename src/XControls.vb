@@ -5,14 +5,14 @@ Imports GTA.Native
 ''' The controller: buttons as the game numbers them, and the left stick.
 ''' </summary>
 Public Class XControls
-    Public Const BUTTON_BUMPER_LEFT As Integer = 4
-    Public Const BUTTON_TRIGGER_LEFT As Integer = 5
-    Public Const BUTTON_BUMPER_RIGHT As Integer = 6
-    Public Const BUTTON_TRIGGER_RIGHT As Integer = 7
-    Public Const BUTTON_X As Integer = 14
-    Public Const BUTTON_Y As Integer = 15
-    Public Const BUTTON_A As Integer = 16
-    Public Const BUTTON_STICK_LEFT As Integer = 18
+    Public ReadOnly BUTTON_BUMPER_LEFT As Integer = 4
+    Public ReadOnly BUTTON_TRIGGER_LEFT As Integer = 5
+    Public ReadOnly BUTTON_BUMPER_RIGHT As Integer = 6
+    Public ReadOnly BUTTON_TRIGGER_RIGHT As Integer = 7
+    Public ReadOnly BUTTON_X As Integer = 14
+    Public ReadOnly BUTTON_Y As Integer = 15
+    Public ReadOnly BUTTON_A As Integer = 16
+    Public ReadOnly BUTTON_STICK_LEFT As Integer = 18
 
     Public leftSitck_x As New Pointer(GetType(Integer))
     Public leftSitck_y As New Pointer(GetType(Integer))
