@@ -7,7 +7,6 @@ Namespace GTA
         TBOGT
     End Enum
     Public Enum Weapon
-        Unarmed
         TBOGT_Parachute
     End Enum
     Public Enum ExplosionType
@@ -217,13 +216,6 @@ Namespace GTA
             End Get
         End Property
 
-        Public ReadOnly Property Direction As Vector3
-            Get
-                If Vehicle IsNot Nothing Then Return Vehicle.Direction
-                Return Helper.RotationToDirection(New Vector3(0, 0, Heading))
-            End Get
-        End Property
-
         Public Sub ForceRagdoll(ByVal duration As Integer, ByVal force As Boolean)
             If Not PreventRagdoll Then Ragdoll = True
         End Sub
@@ -426,9 +418,7 @@ Namespace GTA
     End Class
 
     Public Class Texture
-        Public ReadOnly Size As Integer
         Public Sub New(ByVal data As Byte())
-            Size = data.Length
         End Sub
     End Class
 

@@ -8,56 +8,16 @@ Namespace GTA
             Me.X = x : Me.Y = y : Me.Z = z
         End Sub
 
-        Public Shared ReadOnly Property Zero As Vector3
-            Get
-                Return New Vector3(0, 0, 0)
-            End Get
-        End Property
-        Public Shared ReadOnly Property WorldUp As Vector3
-            Get
-                Return New Vector3(0, 0, 1)
-            End Get
-        End Property
-        Public Shared ReadOnly Property WorldDown As Vector3
-            Get
-                Return New Vector3(0, 0, -1)
-            End Get
-        End Property
-        Public Shared ReadOnly Property WorldNorth As Vector3
-            Get
-                Return New Vector3(0, 1, 0)
-            End Get
-        End Property
-        Public Shared ReadOnly Property WorldEast As Vector3
-            Get
-                Return New Vector3(1, 0, 0)
-            End Get
-        End Property
-        Public Shared ReadOnly Property WorldWest As Vector3
-            Get
-                Return New Vector3(-1, 0, 0)
-            End Get
-        End Property
-        Public Shared ReadOnly Property RelativeFront As Vector3
-            Get
-                Return New Vector3(0, 1, 0)
-            End Get
-        End Property
-        Public Shared ReadOnly Property RelativeLeft As Vector3
-            Get
-                Return New Vector3(-1, 0, 0)
-            End Get
-        End Property
-        Public Shared ReadOnly Property RelativeRight As Vector3
-            Get
-                Return New Vector3(1, 0, 0)
-            End Get
-        End Property
-        Public Shared ReadOnly Property RelativeTop As Vector3
-            Get
-                Return New Vector3(0, 0, 1)
-            End Get
-        End Property
+        Public Shared ReadOnly Zero As New Vector3(0, 0, 0)
+        Public Shared ReadOnly WorldUp As New Vector3(0, 0, 1)
+        Public Shared ReadOnly WorldDown As New Vector3(0, 0, -1)
+        Public Shared ReadOnly WorldNorth As New Vector3(0, 1, 0)
+        Public Shared ReadOnly WorldEast As New Vector3(1, 0, 0)
+        Public Shared ReadOnly WorldWest As New Vector3(-1, 0, 0)
+        Public Shared ReadOnly RelativeFront As New Vector3(0, 1, 0)
+        Public Shared ReadOnly RelativeLeft As New Vector3(-1, 0, 0)
+        Public Shared ReadOnly RelativeRight As New Vector3(1, 0, 0)
+        Public Shared ReadOnly RelativeTop As New Vector3(0, 0, 1)
 
         Public ReadOnly Property Length As Single
             Get

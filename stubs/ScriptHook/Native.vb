@@ -115,8 +115,6 @@ Namespace GTA.Native
                 Case "ALTER_WANTED_LEVEL"
                     w.WantedLevel = CInt(args(1))
                     HostWorld.Print("wanted level " & w.WantedLevel)
-                Case "APPLY_WANTED_LEVEL_CHANGE_NOW"
-                    Record(name, args)
                 Case "IS_USING_CONTROLLER"
                     Return HostWorld.UsingController
                 Case "IS_BUTTON_PRESSED"
@@ -136,7 +134,7 @@ Namespace GTA.Native
                     Return HostWorld.NextId
                 Case "PLAY_SOUND_FROM_OBJECT", "TRIGGER_PTFX", "TRIGGER_PTFX_ON_VEH"
                     Record(name, args, True)
-                Case "STOP_SOUND", "STOP_PTFX", "SHAKE_PAD", "SET_CHAR_ALL_ANIMS_SPEED"
+                Case "APPLY_WANTED_LEVEL_CHANGE_NOW", "STOP_SOUND", "STOP_PTFX", "SHAKE_PAD", "SET_CHAR_ALL_ANIMS_SPEED"
                     Record(name, args)
                 Case "DRAW_RECT", "DRAW_CORONA"
                     HostWorld.Frame.Add(name & " " & String.Join(" ", args.Select(Function(a) Convert.ToString(a, Globalization.CultureInfo.InvariantCulture))))
