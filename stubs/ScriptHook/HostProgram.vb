@@ -1,5 +1,5 @@
 ' Stand-in for the game's script hook: the host's part. It loads the script DLL, constructs each Script
-' subclass as the hook does and drives them from the commands of host.md.
+' subclass as the hook does and drives them from commands typed on standard input, one a line.
 Imports System.IO
 Imports System.Reflection
 
@@ -8,12 +8,17 @@ Namespace GTA
     Public NotInheritable Class HostProgram
         Private Shared ReadOnly Inv As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
 
-        ''' <summary>Constructs every Script subclass of the assembly and registers it for its events.</summary>
+        ''' <summary>Constructs every Script subclass of the assembly and registers it for its events; one whose
+        ''' constructor throws is reported and left out, as the hook does.</summary>
         Public Shared Sub LoadScripts(ByVal asm As Assembly)
             For Each t As Type In asm.GetTypes
                 If t.IsSubclassOf(GetType(Script)) AndAlso Not t.IsAbstract Then
-                    HostWorld.Scripts.Add(DirectCast(Activator.CreateInstance(t), Script))
-                    HostWorld.Print("script " & t.Name & " loaded")
+                    Try
+                        HostWorld.Scripts.Add(DirectCast(Activator.CreateInstance(t), Script))
+                        HostWorld.Print("script " & t.Name & " loaded")
+                    Catch ex As TargetInvocationException
+                        HostWorld.Print("error: script " & t.Name & " failed to start: " & ex.InnerException.Message)
+                    End Try
                 End If
             Next
         End Sub

@@ -1,4 +1,4 @@
-' Stand-in for the game's script hook: the natives of host.md, answered by name without regard to case.
+' Stand-in for the game's script hook: the natives the script calls, answered by name without regard to case.
 Namespace GTA.Native
 
     Public Class Pointer

@@ -1,4 +1,4 @@
-' Stand-in for the game's script hook: World, Game and the plain world they live in (host.md).
+' Stand-in for the game's script hook: World, Game and the plain world they live in (flat ground at Z 0, water below Z -1).
 Imports System.IO
 
 Namespace GTA
@@ -80,12 +80,19 @@ Namespace GTA
             Return Vector3.Dot(Vector3.Normalize(d), cam.Direction) >= Math.Cos(Math.PI / 3)
         End Function
 
-        ''' <summary>Moves vehicles and free objects by their velocity over the time since the last step.</summary>
+        ''' <summary>Moves vehicles and free objects by their velocity over the time since the last step;
+        ''' a vehicle that comes down from at or above the ground stops on it.</summary>
         Public Shared Sub Advance()
             Dim seconds As Single = CSng(Now.Subtract(lastStep).TotalSeconds)
             lastStep = Now
             For Each v As Vehicle In Vehicles
-                If Not v.Deleted Then v.Position += v.Velocity * seconds
+                If v.Deleted Then Continue For
+                Dim wasAbove As Boolean = v.Position.Z >= 0
+                v.Position += v.Velocity * seconds
+                If wasAbove AndAlso v.Position.Z < 0 Then
+                    v.PlaceOnGroundProperly()
+                    v.Velocity = New Vector3(v.Velocity.X, v.Velocity.Y, 0)
+                End If
             Next
             For Each o As [Object] In Objects
                 If o.Deleted Then Continue For
