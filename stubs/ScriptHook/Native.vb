@@ -35,8 +35,13 @@ Namespace GTA.Native
             Return New Vector3(CSng(args(i)), CSng(args(i + 1)), CSng(args(i + 2)))
         End Function
 
+        ''' <summary>The native's name and its arguments, an entity as its kind and number.</summary>
+        Private Shared Function Describe(ByVal name As String, ByVal args() As Object) As String
+            Return name & " " & String.Join(" ", args.Select(Function(a) If(TypeOf a Is HandleObject, a.GetType.Name.ToLower & " " & DirectCast(a, HandleObject).Number, Convert.ToString(a, Globalization.CultureInfo.InvariantCulture))))
+        End Function
+
         Private Shared Sub Record(ByVal name As String, ByVal args() As Object, Optional ByVal print As Boolean = False)
-            Dim line As String = name & " " & String.Join(" ", args.Select(Function(a) If(TypeOf a Is HandleObject, a.GetType.Name.ToLower & " " & DirectCast(a, HandleObject).Number, Convert.ToString(a, Globalization.CultureInfo.InvariantCulture))))
+            Dim line As String = Describe(name, args)
             HostWorld.Recorded.Add(line)
             If print Then HostWorld.Print(line)
         End Sub
@@ -137,7 +142,7 @@ Namespace GTA.Native
                 Case "APPLY_WANTED_LEVEL_CHANGE_NOW", "STOP_SOUND", "STOP_PTFX", "SHAKE_PAD", "SET_CHAR_ALL_ANIMS_SPEED"
                     Record(name, args)
                 Case "DRAW_RECT", "DRAW_CORONA"
-                    HostWorld.Frame.Add(name & " " & String.Join(" ", args.Select(Function(a) Convert.ToString(a, Globalization.CultureInfo.InvariantCulture))))
+                    HostWorld.Frame.Add(Describe(name, args))
                 Case "PRINT_STRING_WITH_LITERAL_STRING_NOW"
                     HostWorld.Print("message: " & CStr(args(1)))
                 Case Else
