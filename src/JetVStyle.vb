@@ -1602,9 +1602,12 @@ Public Class JetVStyle
     End Sub
 
     Private Sub engineMainSoundTick()
-        Dim bTempIdleOnGround = bIdleOnGround
+        ' The flag of the tick before, so the ground-to-air change is seen on the tick it happens.
+        Static bTempIdleOnGround As Boolean
 
-        If soundJetIdleGround.actualPlayer.getPosition > 5800 Then
+        ' On the ground the idle loops back to 100 before its tail at 5800. In the air the tail
+        ' plays out.
+        If bIdleOnGround AndAlso soundJetIdleGround.actualPlayer.getPosition > 5800 Then
             soundJetIdleGround.switchPlayer()
             soundJetIdleGround.actualPlayer.seek(100)
             soundJetIdleGround.actualPlayer.play(False)
@@ -1629,6 +1632,7 @@ Public Class JetVStyle
             End If
 
         End If
+        bTempIdleOnGround = bIdleOnGround
         If bAccelerateDown Then
             If bStartAccelerating AndAlso bEngineRunning Then
                 bStartAccelerating = False
@@ -2031,11 +2035,11 @@ Public Class JetVStyle
 
         g.DrawLine(crossHairPos2D.X - squareWidth - fsDiv2, crossHairPos2D.Y - squareWidth, crossHairPos2D.X - squareWidth * widthCoef, crossHairPos2D.Y - squareWidth, width, pColor)
         g.DrawLine(crossHairPos2D.X - squareWidth, crossHairPos2D.Y - squareWidth, crossHairPos2D.X - squareWidth, crossHairPos2D.Y - squareWidth * widthCoef, width, pColor)
-        g.DrawLine(crossHairPos2D.X - squareWidth - fsDiv2, crossHairPos2D.Y + squareWidth, crossHairPos2D.X - squareWidth * widthCoef, crossHairPos2D.Y + squareWidth, 2, pColor)
+        g.DrawLine(crossHairPos2D.X - squareWidth - fsDiv2, crossHairPos2D.Y + squareWidth, crossHairPos2D.X - squareWidth * widthCoef, crossHairPos2D.Y + squareWidth, width, pColor)
         g.DrawLine(crossHairPos2D.X - squareWidth, crossHairPos2D.Y + squareWidth, crossHairPos2D.X - squareWidth, crossHairPos2D.Y + squareWidth * widthCoef, width, pColor)
 
         g.DrawLine(crossHairPos2D.X + squareWidth, crossHairPos2D.Y + squareWidth, crossHairPos2D.X + squareWidth, crossHairPos2D.Y + squareWidth * widthCoef, width, pColor)
-        g.DrawLine(crossHairPos2D.X + squareWidth, crossHairPos2D.Y - squareWidth - fsDiv2, crossHairPos2D.X + squareWidth, crossHairPos2D.Y - squareWidth * widthCoef, 2, pColor)
+        g.DrawLine(crossHairPos2D.X + squareWidth, crossHairPos2D.Y - squareWidth - fsDiv2, crossHairPos2D.X + squareWidth, crossHairPos2D.Y - squareWidth * widthCoef, width, pColor)
         g.DrawLine(crossHairPos2D.X + squareWidth, crossHairPos2D.Y - squareWidth, crossHairPos2D.X + squareWidth * widthCoef, crossHairPos2D.Y - squareWidth, width, pColor)
         g.DrawLine(crossHairPos2D.X + squareWidth + fsDiv2, crossHairPos2D.Y + squareWidth, crossHairPos2D.X + squareWidth * widthCoef - fsDiv2, crossHairPos2D.Y + squareWidth, width, pColor)
 
@@ -2086,7 +2090,7 @@ Public Class JetVStyle
 
     Public Shared Sub drawTextWithEffect(ByVal e As GTA.GraphicsEventArgs, ByVal text As String, ByVal x As Double, ByVal y As Double)
         ' A dark band sits behind the text, and a black copy 2 units offset gives the shadow.
-        e.Graphics.DrawRectangle(840 * height_Coef, (y + 11) * height_Coef, (1680) * width_Coef, (29) * height_Coef, Color.FromArgb(100, 0, 0, 0))
+        e.Graphics.DrawRectangle(840 * width_Coef, (y + 11) * height_Coef, (1680) * width_Coef, (29) * height_Coef, Color.FromArgb(100, 0, 0, 0))
         e.Graphics.DrawText(text, (x + 2) * width_Coef, (y + 2) * height_Coef, Color.Black)
         e.Graphics.DrawText(text, x * width_Coef, y * height_Coef, Color.FromArgb(255, 200, 200, 200))
     End Sub
@@ -2116,7 +2120,7 @@ Public Class JetVStyle
             If bDisplay AndAlso sMsg.Length > 0 AndAlso timeCount < time Then
                 ' Counts 20 per frame, not real time, so 3000 lasts 150 frames.
                 timeCount += 20
-                JetVStyle.drawTextWithEffect(e, sMsg, x * height_Coef, 950)
+                JetVStyle.drawTextWithEffect(e, sMsg, x, 950)
             End If
         End Sub
 

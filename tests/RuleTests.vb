@@ -81,12 +81,20 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub EngineClipJumpsOnThrottle()
+    Public Sub EngineClipJumpsOnThrottleAndOnTakeOff()
         Start(Nothing, "vehicle buzzard 0 0 0", "enter 1", "wait 2200", "game MoveForward down", "wait 500", "game MoveForward up", "tick")
         Dim jet As SomeNativeCalls.TSmoothSoundChange = Field("soundJet")
         Assert.InRange(jet.actualPlayer.getPosition, 19266, 19400)
         Run("game MoveForward down", "tick")
         Assert.InRange(jet.actualPlayer.getPosition, 1800, 1900)
+        ' Leaving the ground plays the ground idle's tail and starts the air sound.
+        Start(Nothing, "vehicle buzzard 0 0 0", "enter 1", "wait 2200")
+        HostWorld.Vehicles(0).Position = New Vector3(0, 0, 50)
+        Run("tick 2")
+        Dim ground As SomeNativeCalls.TSmoothSoundChange = Field("soundJetIdleGround")
+        Assert.InRange(ground.actualPlayer.getPosition, 5900, 6100)
+        jet = Field("soundJet")
+        Assert.True(jet.actualPlayer.getPosition > 0)
     End Sub
 
     <Fact>
