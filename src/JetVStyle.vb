@@ -45,7 +45,7 @@ Public Class JetVStyle
     Private hkShoot As Keys
     Private hkGunMode As Keys
     Private bPlayerWasInJet As Boolean
-    Private lastHet As Vehicle
+    Private lastJet As Vehicle
 
 #End Region
 
@@ -341,7 +341,7 @@ Public Class JetVStyle
     Private bEngineRunning As Boolean
 
     Private bStartAccelerating As Boolean
-    Private bStartDeccelerating As Boolean
+    Private bStartDecelerating As Boolean
     Private bIdleOnGround As Boolean
     Private bIdleOnAir As Boolean
 
@@ -390,7 +390,7 @@ Public Class JetVStyle
     Private timePushPeds As Date
 
     Private bAccelerateDown As Boolean
-    Private bDeccelerateDown As Boolean
+    Private bDecelerateDown As Boolean
     Private bRollLeftDown As Boolean
     Private bRollRightDown As Boolean
     Private bTurnLeftDown As Boolean
@@ -924,7 +924,7 @@ Public Class JetVStyle
                 bStartMinigunSound = False
             End If
         Else
-            If soundMinigun.getPosition > soundMinigun.lenght - 50 Then
+            If soundMinigun.getPosition > soundMinigun.length - 50 Then
                 soundMinigun.seek(200)
                 soundMinigun.play(False)
                 ' Each loop of the firing sound also scares peds at the jet and at the aim point,
@@ -1062,7 +1062,7 @@ Public Class JetVStyle
                     bEngineRunning = False
                     timeInJet = 0
                     bStartAccelerating = False
-                    bStartDeccelerating = False
+                    bStartDecelerating = False
 
                     If Not Game.CurrentEpisode = GameEpisode.GTAIV Then
                         If Player.Character.Weapons(Weapon.TBOGT_Parachute).Ammo = 0 Then
@@ -1181,7 +1181,7 @@ Public Class JetVStyle
                 If myControl.isButtonJustPressed(myControl.BUTTON_STICK_LEFT, 0) Then toggleGearsOut()
             End If
 
-            'IDLE - ACCELERATE - DECCELERATE
+            'IDLE - ACCELERATE - DECELERATE
 
             If (Not controlUsing AndAlso Game.isGameKeyPressed(GameKey.MoveForward)) OrElse (controlUsing AndAlso myControl.isButtonDown(myControl.BUTTON_TRIGGER_RIGHT, 0)) Then
                 bAccelerateDown = True
@@ -1189,19 +1189,19 @@ Public Class JetVStyle
                 bAccelerateDown = False
             End If
             If (Not controlUsing AndAlso Game.isGameKeyPressed(GameKey.MoveBackward)) OrElse (controlUsing AndAlso myControl.isButtonDown(myControl.BUTTON_TRIGGER_LEFT, 0)) Then
-                bDeccelerateDown = True
+                bDecelerateDown = True
             Else
-                bDeccelerateDown = False
+                bDecelerateDown = False
             End If
 
             '====key input
-            If Game.isGameKeyPressed(GameKey.MoveLeft) OrElse Game.isKeyPressed(hkRollLeft) OrElse (controlUsing AndAlso myControl.leftSitck_x.Value < 0) Then
+            If Game.isGameKeyPressed(GameKey.MoveLeft) OrElse Game.isKeyPressed(hkRollLeft) OrElse (controlUsing AndAlso myControl.leftStick_x.Value < 0) Then
                 bRollLeftDown = True
             Else
                 bRollLeftDown = False
             End If
 
-            If Game.isGameKeyPressed(GameKey.MoveRight) OrElse Game.isKeyPressed(hkRollRight) OrElse (controlUsing AndAlso myControl.leftSitck_x.Value > 0) Then
+            If Game.isGameKeyPressed(GameKey.MoveRight) OrElse Game.isKeyPressed(hkRollRight) OrElse (controlUsing AndAlso myControl.leftStick_x.Value > 0) Then
                 bRollRightDown = True
             Else
                 bRollRightDown = False
@@ -1218,12 +1218,12 @@ Public Class JetVStyle
                 bTurnRightDown = False
             End If
 
-            If (Not controlUsing AndAlso Game.isGameKeyPressed(GameKey.Crouch)) OrElse Game.isKeyPressed(hkGoUp) OrElse (controlUsing AndAlso myControl.leftSitck_y.Value > 0) Then
+            If (Not controlUsing AndAlso Game.isGameKeyPressed(GameKey.Crouch)) OrElse Game.isKeyPressed(hkGoUp) OrElse (controlUsing AndAlso myControl.leftStick_y.Value > 0) Then
                 bGoUpDown = True
             Else
                 bGoUpDown = False
             End If
-            If (Not controlUsing AndAlso Game.isGameKeyPressed(GameKey.Sprint)) OrElse Game.isKeyPressed(hkGoDown) OrElse (controlUsing AndAlso myControl.leftSitck_y.Value < 0) Then
+            If (Not controlUsing AndAlso Game.isGameKeyPressed(GameKey.Sprint)) OrElse Game.isKeyPressed(hkGoDown) OrElse (controlUsing AndAlso myControl.leftStick_y.Value < 0) Then
                 bGoDownDown = True
             Else
                 bGoDownDown = False
@@ -1390,16 +1390,16 @@ Public Class JetVStyle
 
                     If groundDist.Value > 2 Then
 
-                        If Not bKeepHighSpeedFalling Then bKeepHighSpeedFalling = bDeccelerateDown AndAlso jetSpeed < 45
+                        If Not bKeepHighSpeedFalling Then bKeepHighSpeedFalling = bDecelerateDown AndAlso jetSpeed < 45
 
-                        If bDeccelerateDown AndAlso bKeepHighSpeedFalling AndAlso jetSpeed >= 45 Then
+                        If bDecelerateDown AndAlso bKeepHighSpeedFalling AndAlso jetSpeed >= 45 Then
                             ' This only lowers the local speed used by the force formulas below,
                             ' so a braking high-speed dive is treated as slow.
                             jetSpeed = 40
                             If controlUsing AndAlso bGoUpDown Then playerCar.ApplyForce(Vector3.WorldDown * ((80 - jetSpeed) * 0.01), Vector3.WorldNorth * 2)
                         End If
 
-                        If Not bDeccelerateDown Then bKeepHighSpeedFalling = False
+                        If Not bDecelerateDown Then bKeepHighSpeedFalling = False
 
                         playerCar.ApplyForce(Vector3.WorldDown * turnSmooth, Vector3.WorldNorth)
 
@@ -1437,7 +1437,7 @@ Public Class JetVStyle
                                     playerCar.ApplyForce(playerCar.Direction * 0.025, Vector3.WorldEast * 30 * easeRollLeft)
                                 ElseIf bRollRightDown Then
                                     playerCar.ApplyForce(playerCar.Direction * 0.025, Vector3.WorldEast * -30 * easeRollRight)
-                                ElseIf bDeccelerateDown AndAlso Not bAccelerateDown Then
+                                ElseIf bDecelerateDown AndAlso Not bAccelerateDown Then
                                     playerCar.ApplyForce(playerCar.Direction * -0.1)
                                     If jetSpeed < 30 Then
                                         playerCar.ApplyForce(playerCar.Direction * -0.1)
@@ -1483,7 +1483,7 @@ Public Class JetVStyle
                     soundJetIdleGround.oldPlayer.stopSound()
                     ' Blocks this script with Wait until the ground-idle shutdown tail finishes
                     ' playing.
-                    Do While soundJetIdleGround.actualPlayer.getPosition < soundJetIdleGround.actualPlayer.lenght
+                    Do While soundJetIdleGround.actualPlayer.getPosition < soundJetIdleGround.actualPlayer.length
                         Wait(10)
                     Loop
                 End If
@@ -1496,7 +1496,7 @@ Public Class JetVStyle
     Private Sub EngineVisualFXTick()
         ' The exhaust light ramps 10 per tick to 200 on the ground or without braking, and fades
         ' 10 per tick otherwise.
-        If bIdleOnGround OrElse Not bDeccelerateDown Then
+        If bIdleOnGround OrElse Not bDecelerateDown Then
             If Exists(jet_fire_Light) Then
                 jet_fire_Light.Position = playerCar.GetOffsetPosition(New Vector3(0, -4.8, 0.39))
                 jet_fire_Light.Enabled = True
@@ -1636,7 +1636,7 @@ Public Class JetVStyle
         If bAccelerateDown Then
             If bStartAccelerating AndAlso bEngineRunning Then
                 bStartAccelerating = False
-                bStartDeccelerating = True
+                bStartDecelerating = True
 
                 Dim gtaPosFix As Short
                 gtaPosFix = soundJet.actualPlayer.getPosition
@@ -1669,10 +1669,10 @@ Public Class JetVStyle
 
         Else
             bStartAccelerating = True
-            If bStartDeccelerating Then
+            If bStartDecelerating Then
                 Dim gtaPosFix As Short
 
-                bStartDeccelerating = False
+                bStartDecelerating = False
 
                 gtaPosFix = CShort(soundJet.actualPlayer.getPosition())
 

@@ -96,7 +96,7 @@ Public Class SomeNativeCalls
 
     ''' <summary>
     ''' Plays one WAV clip and knows where it is. The position runs from where play started and
-    ''' stays at lenght once the clip has played to its end.
+    ''' stays at length once the clip has played to its end.
     ''' </summary>
     Public Class NIBSoundPlayer
         Private ReadOnly format() As Byte
@@ -107,7 +107,7 @@ Public Class SomeNativeCalls
         Private startPosition As Double
         Private timeStarted As Date
         Private bPlaying As Boolean
-        Public ReadOnly lenght As Double
+        Public ReadOnly length As Double
 
         Public Sub New(ByVal file As String)
             Dim bytes() As Byte = IO.File.ReadAllBytes(file)
@@ -124,7 +124,7 @@ Public Class SomeNativeCalls
             Loop
             bytesPerSecond = BitConverter.ToInt32(format, 8)
             blockAlign = BitConverter.ToInt16(format, 12)
-            lenght = data.Length * 1000.0 / bytesPerSecond
+            length = data.Length * 1000.0 / bytesPerSecond
         End Sub
 
         ''' <summary>
@@ -166,11 +166,11 @@ Public Class SomeNativeCalls
         End Sub
 
         ''' <summary>
-        ''' In ms: the position played from plus the time played since, at most lenght.
+        ''' In ms: the position played from plus the time played since, at most length.
         ''' </summary>
         Public Function getPosition() As Double
             If Not bPlaying Then Return startPosition
-            Return Math.Min(startPosition + Now.Subtract(timeStarted).TotalMilliseconds, lenght)
+            Return Math.Min(startPosition + Now.Subtract(timeStarted).TotalMilliseconds, length)
         End Function
 
         Public Sub seek(ByVal ms As Double)

@@ -14,8 +14,8 @@ Public Class XControls
     Public ReadOnly BUTTON_A As Integer = 16
     Public ReadOnly BUTTON_STICK_LEFT As Integer = 18
 
-    Public leftSitck_x As New Pointer(GetType(Integer))
-    Public leftSitck_y As New Pointer(GetType(Integer))
+    Public leftStick_x As New Pointer(GetType(Integer))
+    Public leftStick_y As New Pointer(GetType(Integer))
     Private rightStick_x As New Pointer(GetType(Integer))
     Private rightStick_y As New Pointer(GetType(Integer))
 
@@ -34,6 +34,6 @@ Public Class XControls
     End Function
 
     Public Sub UpdateAnalogueSticksData(ByVal pad As Integer)
-        [Function].Call("GET_POSITION_OF_ANALOGUE_STICKS", pad, leftSitck_x, leftSitck_y, rightStick_x, rightStick_y)
+        [Function].Call("GET_POSITION_OF_ANALOGUE_STICKS", pad, leftStick_x, leftStick_y, rightStick_x, rightStick_y)
     End Sub
 End Class

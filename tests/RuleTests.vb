@@ -39,7 +39,7 @@ Public Class RuleTests
         w.Write(Text.Encoding.ASCII.GetBytes("data")) : w.Write(2400) : w.Write(Enumerable.Repeat(CByte(128), 2400).ToArray)
         w.Close()
         Dim p As New SomeNativeCalls.NIBSoundPlayer(file)
-        Assert.Equal(300, p.lenght)
+        Assert.Equal(300, p.length)
         p.seek(100)
         Assert.Equal(100, p.getPosition)
         p.play(False)
