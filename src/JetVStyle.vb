@@ -603,11 +603,11 @@ Public Class JetVStyle
     ''' shared list. With clear False, it arms the check that runs 500 ms later in
     ''' checkDeadPedsTick.
     ''' </summary>
-    Public Shared Sub checkDeadPeds(ByVal pos As Vector3, ByVal clear As Boolean, Optional round As Double = 30)
+    Public Shared Sub checkDeadPeds(ByVal pos As Vector3, ByVal clear As Boolean, Optional radius As Double = 30)
         Try
             If clear Then
                 possibleDeadPedsList.Clear()
-                Dim peds() As Ped = World.GetPeds(pos, round)
+                Dim peds() As Ped = World.GetPeds(pos, radius)
                 For Each p As Ped In peds
                     Try
                         If p IsNot Nothing AndAlso p.Health > 0 Then possibleDeadPedsList.Add(p)
@@ -1575,24 +1575,24 @@ Public Class JetVStyle
         ' Runs at most every 500 ms, only with throttle held below speed 10.
         If bAccelerateDown AndAlso jetSpeed < 10 AndAlso Now.Subtract(timePushPeds).TotalMilliseconds > 500 Then
             timePushPeds = Now
-            Dim starPos As Vector3 = playerCar.GetOffsetPosition(New Vector3(0, pCoronaPos, 0.39))
+            Dim zonePos As Vector3 = playerCar.GetOffsetPosition(New Vector3(0, pCoronaPos, 0.39))
             Dim newPos As Double = -6.5
             ' Zones lie at -6.5, -8 and -9.5 behind the jet, with radius 1.5 for peds and 4 for
             ' vehicles. Push scales with 3 - i (2, 1, 0), so the farthest zone ragdolls peds
             ' without pushing them.
             For i As Short = 1 To 3
 
-                starPos = playerCar.GetOffsetPosition(New Vector3(0, newPos, 0.39))
+                zonePos = playerCar.GetOffsetPosition(New Vector3(0, newPos, 0.39))
                 newPos -= 1.5
 
-                For Each p As Ped In World.GetPeds(starPos, 1.5)
+                For Each p As Ped In World.GetPeds(zonePos, 1.5)
                     If Exists(p) AndAlso Not Exists(p.CurrentVehicle) Then
                         p.PreventRagdoll = False
                         p.ForceRagdoll(3000, True)
                         p.ApplyForce(playerCar.Direction * -4 * (3 - i))
                     End If
                 Next
-                For Each v As Vehicle In World.GetVehicles(starPos, 4)
+                For Each v As Vehicle In World.GetVehicles(zonePos, 4)
                     If Exists(v) AndAlso v <> lastPlayerJet Then
                         v.ApplyForce(playerCar.Direction * -1 * (3 - i), Vector3.WorldEast)
                     End If

@@ -53,12 +53,12 @@ Namespace GTA
         Public Shared Function Execute(ByVal line As String) As Boolean
             Dim a() As String = line.Trim.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
             If a.Length = 0 Then Return True
-            Dim me_ As Ped = HostWorld.LocalPlayer.Character
+            Dim character As Ped = HostWorld.LocalPlayer.Character
             Try
                 Select Case a(0).ToLowerInvariant
                     Case "player"
-                        me_.Seat(Nothing)
-                        me_.Position = P(a, 1)
+                        character.Seat(Nothing)
+                        character.Position = P(a, 1)
                     Case "vehicle"
                         HostWorld.AddVehicle(a(1), P(a, 2), If(a.Length > 5, N(a(5)), 0))
                     Case "ped"
@@ -67,9 +67,9 @@ Namespace GTA
                         Dim v As Vehicle = HostWorld.Vehicles(CInt(a(1)) - 1)
                         HostWorld.AddPed(v.Position, PedType.CivMale).Seat(v)
                     Case "enter"
-                        me_.Seat(HostWorld.Vehicles(CInt(a(1)) - 1))
+                        character.Seat(HostWorld.Vehicles(CInt(a(1)) - 1))
                     Case "speed"
-                        Dim v As Vehicle = me_.CurrentVehicle
+                        Dim v As Vehicle = character.CurrentVehicle
                         v.Velocity = v.Direction * N(a(1))
                     Case "key"
                         Dim k As Keys = CType([Enum].Parse(GetType(Keys), a(1), True), Keys)
@@ -95,7 +95,7 @@ Namespace GTA
                     Case "cam"
                         HostWorld.CamSubMode = CInt(a(1))
                     Case "health"
-                        If a(1) = "vehicle" Then HostWorld.Vehicles(CInt(a(2)) - 1).Health = CInt(a(3)) Else If a(2) = "0" Then me_.Health = CInt(a(3)) Else HostWorld.Peds(CInt(a(2)) - 1).Health = CInt(a(3))
+                        If a(1) = "vehicle" Then HostWorld.Vehicles(CInt(a(2)) - 1).Health = CInt(a(3)) Else If a(2) = "0" Then character.Health = CInt(a(3)) Else HostWorld.Peds(CInt(a(2)) - 1).Health = CInt(a(3))
                     Case "episode"
                         HostWorld.Episode = CType([Enum].Parse(GetType(GameEpisode), a(1), True), GameEpisode)
                     Case "tick"

@@ -47,7 +47,7 @@ Namespace GTA.Native
         End Sub
 
         Private Shared Function Invoke(ByVal name As String, ByVal args() As Object) As Object
-            Dim w = HostWorld.LocalPlayer
+            Dim localPlayer = HostWorld.LocalPlayer
             Select Case name.ToUpperInvariant
                 Case "GET_CHAR_HEIGHT_ABOVE_GROUND"
                     DirectCast(args(1), Pointer).Value = HostWorld.HeightAboveGround(DirectCast(args(0), Ped))
@@ -116,10 +116,10 @@ Namespace GTA.Native
                 Case "TASK_SMART_FLEE_POINT"
                     DirectCast(args(0), Ped).Fleeing = True
                 Case "STORE_WANTED_LEVEL"
-                    DirectCast(args(1), Pointer).Value = w.WantedLevel
+                    DirectCast(args(1), Pointer).Value = localPlayer.WantedLevel
                 Case "ALTER_WANTED_LEVEL"
-                    w.WantedLevel = CInt(args(1))
-                    HostWorld.Print("wanted level " & w.WantedLevel)
+                    localPlayer.WantedLevel = CInt(args(1))
+                    HostWorld.Print("wanted level " & localPlayer.WantedLevel)
                 Case "IS_USING_CONTROLLER"
                     Return HostWorld.UsingController
                 Case "IS_BUTTON_PRESSED"
