@@ -623,9 +623,7 @@ Public Class JetVStyle
     End Sub
     Private Sub checkDeadPedsTick()
         If bCheckForFrag Then
-            Dim tNow As Date = Now
-            Dim tDiff As TimeSpan = tNow.Subtract(timeCheckForFrag)
-            If tDiff.TotalMilliseconds > 500 Then
+            If Now.Subtract(timeCheckForFrag).TotalMilliseconds > 500 Then
                 bCheckForFrag = False
 
                 Dim wantedLevel As Short = myNative.getWantedLevel
@@ -673,9 +671,7 @@ Public Class JetVStyle
 
     Private Sub findTargetsTick(ByVal car As Vehicle)
         Try
-            Dim tNow As Date = Now
-            Dim tDiff As TimeSpan = tNow.Subtract(timeSearchTargets)
-            If tDiff.TotalMilliseconds > 1000 Then
+            If Now.Subtract(timeSearchTargets).TotalMilliseconds > 1000 Then
                 timeSearchTargets = Now
                 possibleTargets.Clear()
                 Dim alarmed As Boolean = myNative.getWantedLevel > 0
@@ -697,26 +693,23 @@ Public Class JetVStyle
                 crossHairState = 0
                 checkStopSoundLocked()
                 fixedTarget = Nothing
-                tNow = Now
-                tDiff = tNow.Subtract(timeWaitFindTargetAgain)
                 ' A new target is picked at most every 2000 ms, so a lost lock is not immediately
                 ' replaced.
-                If tDiff.TotalMilliseconds > 2000 Then
-                    Dim car2 As Vehicle = playerCar
-                    If Not Exists(car2) Then Exit Sub
+                If Now.Subtract(timeWaitFindTargetAgain).TotalMilliseconds > 2000 Then
+                    If Not Exists(playerCar) Then Exit Sub
                     Dim nearDist As Double = 10000
                     Dim nearTarget As Ped = Nothing
                     Dim nearPos As Vector3
                     Dim targetDist As Double
-                    Dim dir As Vector3 = Vector3.Normalize(aimingPos - car2.Position)
+                    Dim dir As Vector3 = Vector3.Normalize(aimingPos - playerCar.Position)
                     For Each p As Ped In possibleTargets
                         Try
                             ' Each spotted candidate is projected onto the aim ray at its own
                             ' distance, and the one with the smallest offset wins. For example, a
                             ' ped 200 m out and 30 m off-axis scores about 30.
                             If Exists(p) AndAlso [Function].Call(Of Boolean)("HAS_CHAR_SPOTTED_CHAR", Player.Character, p) Then
-                                targetDist = p.Position.DistanceTo(car2.Position)
-                                nearPos = car2.Position + dir * targetDist
+                                targetDist = p.Position.DistanceTo(playerCar.Position)
+                                nearPos = playerCar.Position + dir * targetDist
                                 If p.Position.DistanceTo(nearPos) < nearDist AndAlso p.Position.DistanceTo(aimingPos) < 280 Then
                                     nearDist = p.Position.DistanceTo(nearPos)
                                     nearTarget = p
@@ -735,16 +728,12 @@ Public Class JetVStyle
                 End If
             Else
                 'have a target, try locking... EXCEPT IF MG
-                tNow = Now
-                tDiff = tNow.Subtract(timeLockingTarget)
-                If tDiff.TotalMilliseconds < 1000 Then
+                If Now.Subtract(timeLockingTarget).TotalMilliseconds < 1000 Then
                     crossHairState = 1
                     checkStopSoundLocked()
                     bSoundLockingPlaying = False
                 Else
-                    tNow = Now
-                    tDiff = tNow.Subtract(timeLockingTarget)
-                    If tDiff.TotalMilliseconds < 1500 Then
+                    If Now.Subtract(timeLockingTarget).TotalMilliseconds < 1500 Then
                         crossHairState = 2
                         If Not bSoundLockingPlaying Then
                             bSoundLockingPlaying = True
@@ -803,11 +792,9 @@ Public Class JetVStyle
                 End If
             End If
         ElseIf bBuzzardHeli AndAlso Exists(car) Then
-            Dim tNow As DateTime = Date.Now
-            Dim tDiff As TimeSpan = tNow.Subtract(timeCheckCamera)
             ' Camera submode 4 is re-checked every 100 ms. The first pass only creates camAux; it
             ' is attached and activated on a later pass.
-            If tDiff.TotalMilliseconds > 100 Then
+            If Now.Subtract(timeCheckCamera).TotalMilliseconds > 100 Then
                 Dim cam As Camera = myNative.game_camera
                 timeCheckCamera = Date.Now
 
@@ -871,9 +858,7 @@ Public Class JetVStyle
     End Sub
 
     Private Sub shootRocketTick(ByVal car As Vehicle)
-        Dim tNow As DateTime = Date.Now
-        Dim tDiff As TimeSpan = tNow.Subtract(lastRocketLaunch)
-        If tDiff.TotalMilliseconds > 1000 Then
+        If Now.Subtract(lastRocketLaunch).TotalMilliseconds > 1000 Then
             lastRocketLaunch = Date.Now
             ' With no lock the rocket flies at the crosshair, which then equals the aim point.
             ' With a lock it is fired straight ahead and homing does the steering.
@@ -1023,9 +1008,7 @@ Public Class JetVStyle
         ' model other than the player's, protected or mission ones are moved 110 to 199 units from
         ' the world origin and released.
         If cleanStreetsTime > 0 Then
-            Dim tNow As DateTime = Date.Now
-            Dim tdiff As TimeSpan = tNow.Subtract(timeCleanStreets)
-            If tdiff.TotalMilliseconds > cleanStreetsTime Then
+            If Now.Subtract(timeCleanStreets).TotalMilliseconds > cleanStreetsTime Then
                 timeCleanStreets = Date.Now
                 Try
                     For Each tAuto As Vehicle In World.GetVehicles(Player.Character.Position, cleanStreetsMaxDist, jetModel)
@@ -1109,15 +1092,11 @@ Public Class JetVStyle
     End Sub
 
     Private Sub checkAutoSpawnTick()
-        Dim tNow As Date = Date.Now
-        Dim div As TimeSpan = tNow.Subtract(timeCheckAutoCreatedJet)
-        If div.TotalMilliseconds > 1000 Then
+        If Now.Subtract(timeCheckAutoCreatedJet).TotalMilliseconds > 1000 Then
             timeCheckAutoCreatedJet = Now
-            tNow = Date.Now
-            div = tNow.Subtract(timeWaitCheckAutoCreatedJet)
             ' Checked once a second. A new jet spawns at most every 240 s, only while the player
             ' is within 200 m in 2D and the old one is gone, dead, undriveable or moved away.
-            If div.TotalSeconds > 60 * 4 Then
+            If Now.Subtract(timeWaitCheckAutoCreatedJet).TotalSeconds > 60 * 4 Then
                 Dim autoSpawnJetPos As Vector3 = New Vector3(2189, 735, 5.89)
                 If Player.Character.Position.DistanceTo2D(autoSpawnJetPos) < 200 AndAlso (Not Exists(autoCreatedJet) OrElse autoCreatedJet.Health <= 0 OrElse Not [Function].Call(Of Boolean)("is_veh_driveable", autoCreatedJet) OrElse autoCreatedJet.Position.DistanceTo2D(autoSpawnJetPos) > 200) Then
                     If Exists(autoCreatedJet) Then
@@ -1297,9 +1276,7 @@ Public Class JetVStyle
             If jetSpeed > 40 Then
 
                 If (bGoUpDown OrElse bGoDownDown) OrElse (bRollLeftDown OrElse bRollRightDown) Then
-                    Dim tNow As DateTime = Date.Now
-                    Dim tDiff As TimeSpan = tNow.Subtract(timeTurning)
-                    If tDiff.TotalMilliseconds > 500 Then
+                    If Now.Subtract(timeTurning).TotalMilliseconds > 500 Then
                         If bStartTurnSound Then
                             bStartTurnSound = False
                             soundJetTurn.actualPlayer.play(True)
@@ -1863,14 +1840,9 @@ Public Class JetVStyle
     Private Sub SecondaryTick(ByVal tmpPlayerCar As Vehicle)
         If JetHealth <= 0 AndAlso lastJetExploded = playerCar Then Exit Sub
 
-        Dim tNow As Date
-        Dim tDiff As TimeSpan
-
         ' TOGGLE FIXED CAM
-        tNow = Now
-        tDiff = tNow.Subtract(timer300ms)
         ' The camera submode is polled every 300 ms; a change drives toggleFixedCamera.
-        If tDiff.TotalMilliseconds > 300 Then
+        If Now.Subtract(timer300ms).TotalMilliseconds > 300 Then
             timer300ms = Now
             cameraSubMode = getCamSubMode()
             If lastCamSubMode <> cameraSubMode Then
@@ -1884,9 +1856,7 @@ Public Class JetVStyle
 
 
         If bDrawGunIcon Then
-            tNow = Now
-            tDiff = tNow.Subtract(timerDrawGunIcon)
-            If tDiff.TotalMilliseconds > 3000 Then
+            If Now.Subtract(timerDrawGunIcon).TotalMilliseconds > 3000 Then
                 bDrawGunIcon = False
             End If
         End If
