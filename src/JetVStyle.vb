@@ -158,9 +158,9 @@ Public Class JetVStyle
                 [Function].Call("SET_OBJECT_RECORDS_COLLISIONS", rocket, False)
                 ' SoundID is shared by all rockets and fetched only once, so every rocket loop
                 ' sound uses the same ID.
-                If SoundID = -1 Then SoundID = CInt(myNative.getSoundID)
+                If SoundID = -1 Then SoundID = myNative.getSoundID
                 myNative.playSoundFromObject("GENERAL_WEAPONS_ROCKET_LOOP", rocket, SoundID)
-                PTFXID = CInt(myNative.startPTFXOnObject("weap_rocket_player", rocket, Vector3.Zero, Vector3.Zero, 1))
+                PTFXID = myNative.startPTFXOnObject("weap_rocket_player", rocket, Vector3.Zero, Vector3.Zero, 1)
                 coefTarget = 0
                 timeOut = Now
                 timeLaunched = Now
@@ -1329,7 +1329,7 @@ Public Class JetVStyle
                         If Exists(jet_fire_Light) Then
                             jet_fire_Light.Position = playerCar.GetOffsetPosition(New Vector3(0, -4.8, 0.39))
                             jet_fire_Light.Enabled = True
-                            jet_fire_Light.Range = (0.8 + TRandom.NextDouble * 0.05)
+                            jet_fire_Light.Range = 0.8 + TRandom.NextDouble * 0.05
                             If jet_fire_Light.Intensity < 200 Then jet_fire_Light.Intensity = jet_fire_Light.Intensity + 0.5
                         End If
 
@@ -1477,7 +1477,7 @@ Public Class JetVStyle
             If Exists(jet_fire_Light) Then
                 jet_fire_Light.Position = playerCar.GetOffsetPosition(New Vector3(0, -4.8, 0.39))
                 jet_fire_Light.Enabled = True
-                jet_fire_Light.Range = (0.8 + TRandom.NextDouble * 0.05)
+                jet_fire_Light.Range = 0.8 + TRandom.NextDouble * 0.05
                 If jet_fire_Light.Intensity < 200 Then jet_fire_Light.Intensity = jet_fire_Light.Intensity + 10
             End If
         ElseIf Exists(jet_fire_Light) AndAlso jet_fire_Light.Enabled Then
@@ -1829,7 +1829,7 @@ Public Class JetVStyle
             If lastPlayerJet <> playerCar Then
                 ' A jet no longer flown is pushed down and rolled every tick.
                 lastPlayerJet.ApplyForce(Vector3.WorldDown * 0.25, Vector3.WorldNorth * 0.05)
-                lastPlayerJet.ApplyForceRelative((Vector3.WorldUp / 10), Vector3.WorldEast * 2)
+                lastPlayerJet.ApplyForceRelative(Vector3.WorldUp / 10, Vector3.WorldEast * 2)
             End If
         End If
     End Sub
@@ -1964,7 +1964,7 @@ Public Class JetVStyle
         Dim rIndex As Short = rocketList.Count - 1
         Do While rIndex >= 0
             rocketList(rIndex).tick()
-            rIndex += -1
+            rIndex -= 1
         Loop
     End Sub
 
@@ -2060,7 +2060,7 @@ Public Class JetVStyle
 
     Public Shared Sub drawTextWithEffect(ByVal e As GTA.GraphicsEventArgs, ByVal text As String, ByVal x As Double, ByVal y As Double)
         ' A dark band sits behind the text, and a black copy 2 units offset gives the shadow.
-        e.Graphics.DrawRectangle(840 * width_Coef, (y + 11) * height_Coef, (1680) * width_Coef, (29) * height_Coef, Color.FromArgb(100, 0, 0, 0))
+        e.Graphics.DrawRectangle(840 * width_Coef, (y + 11) * height_Coef, 1680 * width_Coef, 29 * height_Coef, Color.FromArgb(100, 0, 0, 0))
         e.Graphics.DrawText(text, (x + 2) * width_Coef, (y + 2) * height_Coef, Color.Black)
         e.Graphics.DrawText(text, x * width_Coef, y * height_Coef, Color.FromArgb(255, 200, 200, 200))
     End Sub

@@ -70,7 +70,7 @@ Namespace GTA
 
         ''' <summary>Height above ground of a ped, or of its vehicle.</summary>
         Public Shared Function HeightAboveGround(ByVal p As Ped) As Single
-            Return p.Position.Z - 0
+            Return p.Position.Z
         End Function
 
         ''' <summary>Within 60 degrees of the camera's direction.</summary>
