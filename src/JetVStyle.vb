@@ -958,7 +958,7 @@ Public Class JetVStyle
             Dim tmpSubMode As New Native.Pointer(GetType(Integer))
             [Function].Call("GET_FOLLOW_VEHICLE_CAM_SUBMODE", tmpSubMode)
             ' Returns -1 when the native call fails.
-            Return CShort(tmpSubMode.Value)
+            Return tmpSubMode.Value
         Catch
         End Try
         Return -1
@@ -1352,10 +1352,10 @@ Public Class JetVStyle
                     Dim turnSmooth As Double = 1
                     Dim turnSmoothCoef As Double = 1
 
-                    Dim actCar As Vector3 = playerCar.Rotation
+                    Dim carRotation As Vector3 = playerCar.Rotation
 
                     'CALCULATE DOWN PULL SPEED AND SMOOTH DIRECTION
-                    turnSmooth = Math.Abs(actCar.Y) * 0.0005
+                    turnSmooth = Math.Abs(carRotation.Y) * 0.0005
                     turnSmooth += (80 - jetSpeed) * 0.0015
                     If turnSmooth < 0 Then turnSmooth = 0
 
@@ -1390,10 +1390,10 @@ Public Class JetVStyle
 
                             ' While stalling, nose-up input is dropped once pitch is positive, or
                             ' above -4 when slower than 45.
-                            If actCar.X > 0 Then
+                            If carRotation.X > 0 Then
                                 bGoUpDown = False
                             End If
-                            If bGoUpDown AndAlso jetSpeed < 45 AndAlso actCar.X > -4 Then
+                            If bGoUpDown AndAlso jetSpeed < 45 AndAlso carRotation.X > -4 Then
                                 bGoUpDown = False
                             End If
                         End If
@@ -1651,7 +1651,7 @@ Public Class JetVStyle
 
                 bStartDecelerating = False
 
-                gtaPosFix = CShort(soundJet.actualPlayer.getPosition())
+                gtaPosFix = soundJet.actualPlayer.getPosition
 
                 If gtaPosFix < 3000 Then
                     gtaPosFix = 19266
@@ -1989,29 +1989,29 @@ Public Class JetVStyle
     End Sub
 
     Private Sub drawCrossHair(ByVal g As GTA.Graphics, ByVal pColor As Color, ByVal width As Short, ByVal widthShadow As Short)
-        Dim fsDiv2 As Short = CShort(Math.Round(width / 2))
+        Dim halfWidth As Short = width / 2
 
         ' Shadow strokes go first so the coloured ones draw on top. Corners come from squareWidth
         ' and widthCoef around crossHairPos2D.
-        g.DrawLine(crossHairPos2D.X - squareWidth - fsDiv2, crossHairPos2D.Y - squareWidth, crossHairPos2D.X - squareWidth * widthCoef, crossHairPos2D.Y - squareWidth, widthShadow, Color.FromArgb(150, 0, 0, 0))
+        g.DrawLine(crossHairPos2D.X - squareWidth - halfWidth, crossHairPos2D.Y - squareWidth, crossHairPos2D.X - squareWidth * widthCoef, crossHairPos2D.Y - squareWidth, widthShadow, Color.FromArgb(150, 0, 0, 0))
         g.DrawLine(crossHairPos2D.X - squareWidth, crossHairPos2D.Y - squareWidth, crossHairPos2D.X - squareWidth, crossHairPos2D.Y - squareWidth * widthCoef, widthShadow, Color.FromArgb(150, 0, 0, 0))
-        g.DrawLine(crossHairPos2D.X - squareWidth - fsDiv2, crossHairPos2D.Y + squareWidth, crossHairPos2D.X - squareWidth * widthCoef, crossHairPos2D.Y + squareWidth, widthShadow, Color.FromArgb(150, 0, 0, 0))
+        g.DrawLine(crossHairPos2D.X - squareWidth - halfWidth, crossHairPos2D.Y + squareWidth, crossHairPos2D.X - squareWidth * widthCoef, crossHairPos2D.Y + squareWidth, widthShadow, Color.FromArgb(150, 0, 0, 0))
         g.DrawLine(crossHairPos2D.X - squareWidth, crossHairPos2D.Y + squareWidth, crossHairPos2D.X - squareWidth, crossHairPos2D.Y + squareWidth * widthCoef, widthShadow, Color.FromArgb(150, 0, 0, 0))
 
         g.DrawLine(crossHairPos2D.X + squareWidth, crossHairPos2D.Y + squareWidth, crossHairPos2D.X + squareWidth, crossHairPos2D.Y + squareWidth * widthCoef, widthShadow, Color.FromArgb(150, 0, 0, 0))
-        g.DrawLine(crossHairPos2D.X + squareWidth, crossHairPos2D.Y - squareWidth - fsDiv2, crossHairPos2D.X + squareWidth, crossHairPos2D.Y - squareWidth * widthCoef, widthShadow, Color.FromArgb(150, 0, 0, 0))
+        g.DrawLine(crossHairPos2D.X + squareWidth, crossHairPos2D.Y - squareWidth - halfWidth, crossHairPos2D.X + squareWidth, crossHairPos2D.Y - squareWidth * widthCoef, widthShadow, Color.FromArgb(150, 0, 0, 0))
         g.DrawLine(crossHairPos2D.X + squareWidth, crossHairPos2D.Y - squareWidth, crossHairPos2D.X + squareWidth * widthCoef, crossHairPos2D.Y - squareWidth, widthShadow, Color.FromArgb(150, 0, 0, 0))
-        g.DrawLine(crossHairPos2D.X + squareWidth + fsDiv2, crossHairPos2D.Y + squareWidth, crossHairPos2D.X + squareWidth * widthCoef - fsDiv2, crossHairPos2D.Y + squareWidth, widthShadow, Color.FromArgb(150, 0, 0, 0))
+        g.DrawLine(crossHairPos2D.X + squareWidth + halfWidth, crossHairPos2D.Y + squareWidth, crossHairPos2D.X + squareWidth * widthCoef - halfWidth, crossHairPos2D.Y + squareWidth, widthShadow, Color.FromArgb(150, 0, 0, 0))
 
-        g.DrawLine(crossHairPos2D.X - squareWidth - fsDiv2, crossHairPos2D.Y - squareWidth, crossHairPos2D.X - squareWidth * widthCoef, crossHairPos2D.Y - squareWidth, width, pColor)
+        g.DrawLine(crossHairPos2D.X - squareWidth - halfWidth, crossHairPos2D.Y - squareWidth, crossHairPos2D.X - squareWidth * widthCoef, crossHairPos2D.Y - squareWidth, width, pColor)
         g.DrawLine(crossHairPos2D.X - squareWidth, crossHairPos2D.Y - squareWidth, crossHairPos2D.X - squareWidth, crossHairPos2D.Y - squareWidth * widthCoef, width, pColor)
-        g.DrawLine(crossHairPos2D.X - squareWidth - fsDiv2, crossHairPos2D.Y + squareWidth, crossHairPos2D.X - squareWidth * widthCoef, crossHairPos2D.Y + squareWidth, width, pColor)
+        g.DrawLine(crossHairPos2D.X - squareWidth - halfWidth, crossHairPos2D.Y + squareWidth, crossHairPos2D.X - squareWidth * widthCoef, crossHairPos2D.Y + squareWidth, width, pColor)
         g.DrawLine(crossHairPos2D.X - squareWidth, crossHairPos2D.Y + squareWidth, crossHairPos2D.X - squareWidth, crossHairPos2D.Y + squareWidth * widthCoef, width, pColor)
 
         g.DrawLine(crossHairPos2D.X + squareWidth, crossHairPos2D.Y + squareWidth, crossHairPos2D.X + squareWidth, crossHairPos2D.Y + squareWidth * widthCoef, width, pColor)
-        g.DrawLine(crossHairPos2D.X + squareWidth, crossHairPos2D.Y - squareWidth - fsDiv2, crossHairPos2D.X + squareWidth, crossHairPos2D.Y - squareWidth * widthCoef, width, pColor)
+        g.DrawLine(crossHairPos2D.X + squareWidth, crossHairPos2D.Y - squareWidth - halfWidth, crossHairPos2D.X + squareWidth, crossHairPos2D.Y - squareWidth * widthCoef, width, pColor)
         g.DrawLine(crossHairPos2D.X + squareWidth, crossHairPos2D.Y - squareWidth, crossHairPos2D.X + squareWidth * widthCoef, crossHairPos2D.Y - squareWidth, width, pColor)
-        g.DrawLine(crossHairPos2D.X + squareWidth + fsDiv2, crossHairPos2D.Y + squareWidth, crossHairPos2D.X + squareWidth * widthCoef - fsDiv2, crossHairPos2D.Y + squareWidth, width, pColor)
+        g.DrawLine(crossHairPos2D.X + squareWidth + halfWidth, crossHairPos2D.Y + squareWidth, crossHairPos2D.X + squareWidth * widthCoef - halfWidth, crossHairPos2D.Y + squareWidth, width, pColor)
 
     End Sub
 
@@ -2083,7 +2083,7 @@ Public Class JetVStyle
 
             ' Centres on x 840, taking about 10 px per trimmed character. For example, 20
             ' characters start at 740.
-            x = (840 - (sMsg.Trim.Length / 2 * 10))
+            x = 840 - sMsg.Trim.Length / 2 * 10
         End Sub
 
         Public Sub Tick(ByVal e As GTA.GraphicsEventArgs)
